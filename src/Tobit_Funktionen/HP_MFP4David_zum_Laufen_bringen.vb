@@ -216,7 +216,7 @@ Namespace Tobit_Funktionen
                 Ausgabe = sr.ReadLine
 
                 If Ausgabe.Length > 1 Then
-                    Select Case Ausgabe
+                    Select Case Ausgabe.Split(" "c)(0)
                         Case "##UserName"
                             Retrn(0) = "@@own " & Ausgabe.Replace("##UserName ", "")
                         Case "##Filename"
