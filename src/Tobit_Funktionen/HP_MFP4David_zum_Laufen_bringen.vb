@@ -322,6 +322,7 @@ Namespace Tobit_Funktionen
 
                 'Bilddateien
                 HPfInfo(2) = HPfInfo(2).Replace(".tif", "")
+                HPfInfo(2) = HPfInfo(2).Replace(".TIF", "")
                 ' Page names must match ConvertTiffToBmp: the base name plus ".00" and the page
                 ' number, e.g. fax.tif with 3 pages gives fax.001 to fax.003, and page 12 gives
                 ' fax.0012.
