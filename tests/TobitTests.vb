@@ -77,7 +77,7 @@ Public Class TobitTests
     End Sub
 
     <Fact>
-    Public Sub KickFaxToTobit_LogsAnImageOutsideTheJobDirectory()
+    Public Sub KickFaxToTobit_LogsErrorsAndKeepsTheJobFiles()
         Dim Api As String = Directory.CreateDirectory(Ordner & "api").FullName & Path.DirectorySeparatorChar
         Dim Job As String = Directory.CreateDirectory(Ordner & "job").FullName & Path.DirectorySeparatorChar
         File.Copy("FAX.TIF", Ordner & "x.tif")
@@ -89,6 +89,16 @@ Public Class TobitTests
         Assert.Contains("Ungültiger Bilddateiname", Log.Items(0))
         Assert.Empty(Directory.GetFiles(Api))
         Assert.True(File.Exists(Job & "fax1.hpf") AndAlso File.Exists(Ordner & "x.tif"))
+
+        ' The fax file can't be written while a folder of its name is in the way.
+        File.Copy("FAX.TIF", Job & "x.tif")
+        File.WriteAllText(Job & "fax2.hpf", "##ScannerName HP9250C" & vbLf & "##UserName HP_SCANNER-scan1" & vbLf & "##Filename x.tif" & vbLf & "##dial 0301234")
+        Directory.CreateDirectory(Api & "fax2")
+
+        Tobit.KickFaxToTobit(Api, Job & "fax2.hpf", New UserListe(), False, Log)
+
+        Assert.DoesNotContain("versendet", Log.Items(0))
+        Assert.True(File.Exists(Job & "fax2.hpf") AndAlso File.Exists(Job & "x.tif"))
     End Sub
 
     <Fact>

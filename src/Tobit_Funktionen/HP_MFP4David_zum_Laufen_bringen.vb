@@ -273,7 +273,8 @@ Namespace Tobit_Funktionen
 
                 'Datei löschen
                 My.Computer.FileSystem.DeleteFile(DateiName)
-                ' A conversion error skips both deletions, so the job files stay in place.
+                ' An error in the conversion or the fax file skips both deletions, so the job files
+                ' stay in place.
                 My.Computer.FileSystem.DeleteFile(Bildname)
 
                 ' More than four entries means more than one dialled number, which is logged as a
@@ -291,12 +292,13 @@ Namespace Tobit_Funktionen
 
 
         Private Sub CreateTobitFax(ByVal HPfInfo As List(Of String), ByVal ApiVerzeichnis As String, ByVal DateiName As String, ByVal UserHold As Boolean, ByVal SeitenAnzahl As Integer, ByVal Users As UserListe)
+            Dim sw As StreamWriter = Nothing
             Try
                 ' The fax file takes the .hpf base name without extension and is written directly
                 ' into the API directory, which must end with a backslash.
                 Dim Faxdateiname As String = My.Computer.FileSystem.GetFileInfo(DateiName).Name.Replace(".hpf", "")
                 Faxdateiname = Faxdateiname.Replace(".HPF", "")
-                Dim sw As StreamWriter = New StreamWriter(ApiVerzeichnis & Faxdateiname)                 'Zum speichern, damit  nicht 2 mal auf die Festplatte zugegriffen werden muss
+                sw = New StreamWriter(ApiVerzeichnis & Faxdateiname)                 'Zum speichern, damit  nicht 2 mal auf die Festplatte zugegriffen werden muss
                 'Faxdatei anlegen
 
                 'Kopfdaten
@@ -334,7 +336,14 @@ Namespace Tobit_Funktionen
                 sw.Close()
 
             Catch ex As Exception
-
+                ' A half-written fax file is closed and removed so that it is never sent, and the
+                ' error goes to the caller, which then keeps the job files.
+                If sw IsNot Nothing Then
+                    Dim Faxdatei As String = CType(sw.BaseStream, FileStream).Name
+                    sw.Close()
+                    File.Delete(Faxdatei)
+                End If
+                Throw
             End Try
         End Sub
 
