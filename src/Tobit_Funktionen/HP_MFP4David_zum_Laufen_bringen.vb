@@ -26,7 +26,10 @@ Namespace Tobit_Funktionen
 
             Werte = ReadHPS(Eingang, Datei)
             ' Nothing converts to False for a Boolean result.
-            If Werte Is Nothing Then Return Nothing
+            If Werte Is Nothing Then
+                dvNetUser.Logoff()
+                Return Nothing
+            End If
             'Standartwerte einsetzen
             If Werte(0) = "" Then Werte(0) = "MFP4Tobit"
 
@@ -48,6 +51,7 @@ Namespace Tobit_Funktionen
                 DateiIndoFür_Dokument = New FileInfo(Dokumentname & ".bmp")
             Else
                 ' Leaves both files in place and returns False.
+                dvNetUser.Logoff()
                 Exit Function
             End If
 
@@ -65,7 +69,8 @@ Namespace Tobit_Funktionen
                     Archiv = Archiv.CreateArchive("MFP4David{MFP4David}")
 
                 Catch ex1 As Exception
-                    MsgBox("Fehler, bei Erstellung des MFP4David Archives" & Chr(13) & Chr(10) & ex.Message, MsgBoxStyle.Critical, "Fehler")
+                    MsgBox("Fehler, bei Erstellung des MFP4David Archives" & Chr(13) & Chr(10) & ex1.Message, MsgBoxStyle.Critical, "Fehler")
+                    dvNetUser.Logoff()
                     Return False
                 End Try
             End Try
@@ -104,12 +109,13 @@ Namespace Tobit_Funktionen
             dvNetUser.Logoff()
 
             ' The source files are removed only after Save, so a failed save leaves them for
-            ' another attempt. Deletion repeats until no IOException is raised, e.g. while the
-            ' file is still held open. Other exceptions propagate.
+            ' another attempt. Deletion repeats every 100 ms until no IOException is raised, e.g.
+            ' while the file is still held open. Other exceptions propagate.
             While True
                 Try
                     FIHps.Delete()
                 Catch eio As IO.IOException
+                    Threading.Thread.Sleep(100)
                     Continue While
                 End Try
                 Exit While
@@ -119,6 +125,7 @@ Namespace Tobit_Funktionen
                 Try
                     DateiIndoFür_Dokument.Delete()
                 Catch eio As IO.IOException
+                    Threading.Thread.Sleep(100)
                     Continue While
                 End Try
                 Exit While
@@ -307,10 +314,10 @@ Namespace Tobit_Funktionen
                 'Rundsendungen
                 'Einsetzen der Tobit Namen
                 HPfInfo(1) = HPfInfo(1).Replace("HP_SCANNER-", "")
-                ' Each printer user name is replaced by its server name as a substring, e.g.
+                ' A printer user name that equals an entry's HPUser becomes its server name, e.g.
                 ' "HP_SCANNER-scan1" with scan1 mapped to "Sales" becomes "Sales".
                 For i = 0 To Users.Liste.Count - 1
-                    HPfInfo(1) = HPfInfo(1).Replace(Users.Liste(i).HPUser, Users.Liste(i).Name)
+                    If HPfInfo(1) = Users.Liste(i).HPUser Then HPfInfo(1) = Users.Liste(i).Name
                 Next
 
                 sw.WriteLine("@@Owner " & HPfInfo(1)) 'Einsetzen der Tobit Namen
@@ -395,10 +402,11 @@ Namespace Tobit_Funktionen
         Public Function ConvertTiffToBmp(ByVal QuellFilename As String, ByVal ApiPfad As String) As Integer
             'Einlesen Datei
             Dim Fs As FileStream = File.Open(QuellFilename, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim tif As Bitmap = Nothing
             Try
                 ' The stream stays open while the bitmap is used, since GDI+ reads frames from it
                 ' on demand.
-                Dim tif As Bitmap = Bitmap.FromStream(Fs, False)
+                tif = Bitmap.FromStream(Fs, False)
 
                 'Für die Fax_MFD muss für jede Seite ein Datei angelegt werden Hold zeigt die letzte verfügbare Seite an anzhl hold/event. mit vorlage laden einlesen
                 Dim intCount As Integer = 1
@@ -424,6 +432,7 @@ Namespace Tobit_Funktionen
                 Return intCount
             Catch ex As Exception
                 ' Wraps the error with the file name, and the source file stays untouched.
+                If tif IsNot Nothing Then tif.Dispose()
                 If Not Fs Is Nothing Then
                     Fs.Close()
                     Fs.Dispose()
@@ -462,8 +471,11 @@ Public Class UserListe
     Public Function Loading() As UserListe
         Dim x As New XmlSerializer(GetType(UserListe))
         Dim sr As New StreamReader(My.Application.Info.DirectoryPath & "\" & "UserListe.xml")
-        Loading = CType(x.Deserialize(sr), UserListe)
-        sr.Close()
+        Try
+            Loading = CType(x.Deserialize(sr), UserListe)
+        Finally
+            sr.Close()
+        End Try
     End Function
 
     ''' <summary>
