@@ -300,10 +300,11 @@ Namespace Tobit_Funktionen
 
         Private Sub CreateTobitFax(ByVal HPfInfo As List(Of String), ByVal ApiVerzeichnis As String, ByVal DateiName As String, ByVal UserHold As Boolean, ByVal SeitenAnzahl As Integer, ByVal Users As UserListe)
             Dim sw As StreamWriter = Nothing
+            Dim Faxdateiname As String = Nothing
             Try
                 ' The fax file takes the .hpf base name without extension and is written directly
                 ' into the API directory, which must end with a backslash.
-                Dim Faxdateiname As String = My.Computer.FileSystem.GetFileInfo(DateiName).Name.Replace(".hpf", "")
+                Faxdateiname = My.Computer.FileSystem.GetFileInfo(DateiName).Name.Replace(".hpf", "")
                 Faxdateiname = Faxdateiname.Replace(".HPF", "")
                 sw = New StreamWriter(ApiVerzeichnis & Faxdateiname)                 'Zum speichern, damit  nicht 2 mal auf die Festplatte zugegriffen werden muss
                 'Faxdatei anlegen
@@ -346,9 +347,8 @@ Namespace Tobit_Funktionen
                 ' A half-written fax file is closed and removed so that it is never sent, and the
                 ' error goes to the caller, which then keeps the job files.
                 If sw IsNot Nothing Then
-                    Dim Faxdatei As String = CType(sw.BaseStream, FileStream).Name
                     sw.Close()
-                    File.Delete(Faxdatei)
+                    File.Delete(ApiVerzeichnis & Faxdateiname)
                 End If
                 Throw
             End Try
