@@ -35,7 +35,7 @@ Namespace Tobit_Funktionen
 
             'Prafen ob es eine Bild oder pdf-Datei gibt dies wird das einzufügen Dokument sein
             Dim FIHps As FileInfo = New FileInfo(Datei)
-            Dim DateiIndoFür_Dokument As FileInfo
+            Dim DateiInfoFür_Dokument As FileInfo
             Dim Dokumentname As String = FIHps.DirectoryName & "\" & FIHps.Name
             ' Strips the extension so the scan file with the same base name can be found beside
             ' the .hps file.
@@ -44,11 +44,11 @@ Namespace Tobit_Funktionen
             ' Checked in the order tif, pdf, bmp. When several exist, only the first one found is
             ' archived and deleted.
             If File.Exists(Dokumentname & ".tif") Then
-                DateiIndoFür_Dokument = New FileInfo(Dokumentname & ".tif")
+                DateiInfoFür_Dokument = New FileInfo(Dokumentname & ".tif")
             ElseIf File.Exists(Dokumentname & ".pdf") Then
-                DateiIndoFür_Dokument = New FileInfo(Dokumentname & ".pdf")
+                DateiInfoFür_Dokument = New FileInfo(Dokumentname & ".pdf")
             ElseIf File.Exists(Dokumentname & ".bmp") Then
-                DateiIndoFür_Dokument = New FileInfo(Dokumentname & ".bmp")
+                DateiInfoFür_Dokument = New FileInfo(Dokumentname & ".bmp")
             Else
                 ' Leaves both files in place and returns False.
                 dvNetUser.Logoff()
@@ -96,10 +96,10 @@ Namespace Tobit_Funktionen
             End If
 
             EingefügtesDokument.Fields("SRFrom").Value = Werte(0) & ""
-            EingefügtesDokument.Fields("ExternalExtension").Value = DateiIndoFür_Dokument.Extension
+            EingefügtesDokument.Fields("ExternalExtension").Value = DateiInfoFür_Dokument.Extension
 
             'Dateianhängen
-            EingefügtesDokument.Attachments.Add(DateiIndoFür_Dokument.FullName)
+            EingefügtesDokument.Attachments.Add(DateiInfoFür_Dokument.FullName)
 
             ' Ab jetzt im Archiv Schreibzugriff auf das Dokument möglich (RWC-Modus) 
             ' Dokument und Anhang werden gleichzeitig gespeichert
@@ -123,7 +123,7 @@ Namespace Tobit_Funktionen
 
             While True
                 Try
-                    DateiIndoFür_Dokument.Delete()
+                    DateiInfoFür_Dokument.Delete()
                 Catch eio As IO.IOException
                     Threading.Thread.Sleep(100)
                     Continue While
@@ -132,7 +132,7 @@ Namespace Tobit_Funktionen
             End While
 
             FIHps = Nothing
-            DateiIndoFür_Dokument = Nothing
+            DateiInfoFür_Dokument = Nothing
 
             Return True
         End Function
