@@ -25,10 +25,9 @@ Namespace Tobit_Funktionen
             Dim Werte(5) As String
 
             Werte = ReadHPS(Eingang, Datei)
-            ' Nothing converts to False for a Boolean result.
             If Werte Is Nothing Then
                 dvNetUser.Logoff()
-                Return Nothing
+                Return False
             End If
             'Standartwerte einsetzen
             If Werte(0) = "" Then Werte(0) = "MFP4Tobit"
@@ -69,7 +68,7 @@ Namespace Tobit_Funktionen
                     Archiv = Archiv.CreateArchive("MFP4David{MFP4David}")
 
                 Catch ex1 As Exception
-                    MsgBox("Fehler, bei Erstellung des MFP4David Archives" & Chr(13) & Chr(10) & ex1.Message, MsgBoxStyle.Critical, "Fehler")
+                    MsgBox("Fehler, bei Erstellung des MFP4David Archives" & vbCrLf & ex1.Message, MsgBoxStyle.Critical, "Fehler")
                     dvNetUser.Logoff()
                     Return False
                 End Try
@@ -486,7 +485,7 @@ Public Class UserListe
     ''' <param name="Email"></param>
     Public Sub Add(ByVal Name As String, ByVal HPUser As String, ByVal Email As String)
         ' Names are unique ignoring case. HPUser and Email are not checked for duplicates.
-        For i = 0 To Liste.Count - 1I
+        For i = 0 To Liste.Count - 1
             If Name.ToLower = Liste.Item(i).Name.ToLower Then
                 Throw New Exception("Benutzer konnte nicht angelegt werden, da er schon vorhanden ist.")
             End If
