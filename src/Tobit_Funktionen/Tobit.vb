@@ -22,9 +22,7 @@ Namespace Tobit_Funktionen
             ' or when the archive cannot be created.
             Dim dvNetAppl As DvApi32.IApplication = CreateObject("DVOBJAPILib.DvISEApi")
             Dim dvNetUser As DvApi32.Account = dvNetAppl.Logon("", "", "", "", "", "AUTH")
-            Dim Werte(5) As String
-
-            Werte = ReadHPS(Eingang, Datei)
+            Dim Werte As String() = ReadHPS(Eingang, Datei)
             If Werte Is Nothing Then
                 dvNetUser.Logoff()
                 Return False
@@ -113,7 +111,7 @@ Namespace Tobit_Funktionen
             While True
                 Try
                     FIHps.Delete()
-                Catch eio As IO.IOException
+                Catch eio As IOException
                     Threading.Thread.Sleep(100)
                     Continue While
                 End Try
@@ -123,7 +121,7 @@ Namespace Tobit_Funktionen
             While True
                 Try
                     DateiInfoFür_Dokument.Delete()
-                Catch eio As IO.IOException
+                Catch eio As IOException
                     Threading.Thread.Sleep(100)
                     Continue While
                 End Try
@@ -256,7 +254,7 @@ Namespace Tobit_Funktionen
             ' Every exception ends here as a log entry. Log is late bound and must offer
             ' Items.Insert, such as a list box, and the newest entry goes to the top.
             Try
-                Dim HPFInfo As New List(Of String)
+                Dim HPFInfo As List(Of String)
                 Dim WorkVerzeichniss As String = My.Computer.FileSystem.GetFileInfo(DateiName).DirectoryName & "\"
                 Dim Bildname As String
                 Dim SeitenAnzahl As Integer
@@ -400,7 +398,7 @@ Namespace Tobit_Funktionen
         ''' </summary>
         Public Function ConvertTiffToBmp(ByVal QuellFilename As String, ByVal ApiPfad As String) As Integer
             'Einlesen Datei
-            Dim Fs As FileStream = File.Open(QuellFilename, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim Fs As FileStream = File.Open(QuellFilename, FileMode.Open, FileAccess.Read)
             Dim tif As Bitmap = Nothing
             Try
                 ' The stream stays open while the bitmap is used, since GDI+ reads frames from it
@@ -409,19 +407,19 @@ Namespace Tobit_Funktionen
 
                 'Für die Fax_MFD muss für jede Seite ein Datei angelegt werden Hold zeigt die letzte verfügbare Seite an anzhl hold/event. mit vorlage laden einlesen
                 Dim intCount As Integer = 1
-                If tif.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page) > 1 Then
+                If tif.GetFrameCount(FrameDimension.Page) > 1 Then
                     ' After the loop intCount equals the frame count, e.g. 3 frames write .001 to
                     ' .003 and return 3.
-                    For intCount = 0 To tif.GetFrameCount(Imaging.FrameDimension.Page) - 1
-                        tif.SelectActiveFrame(Imaging.FrameDimension.Page, intCount)
+                    For intCount = 0 To tif.GetFrameCount(FrameDimension.Page) - 1
+                        tif.SelectActiveFrame(FrameDimension.Page, intCount)
                         Dim tifname As String = My.Computer.FileSystem.GetFileInfo(QuellFilename).Name.Replace(".tif", "")
                         tifname = tifname.Replace(".TIF", "")
-                        tif.Save(ApiPfad & tifname & ".00" & (intCount + 1), System.Drawing.Imaging.ImageFormat.Bmp)
+                        tif.Save(ApiPfad & tifname & ".00" & (intCount + 1), ImageFormat.Bmp)
                     Next
                 Else
                     Dim tifname As String = My.Computer.FileSystem.GetFileInfo(QuellFilename).Name.Replace(".tif", "")
                     tifname = tifname.Replace(".TIF", "")
-                    tif.Save(ApiPfad & tifname & ".00" & intCount, System.Drawing.Imaging.ImageFormat.Bmp)
+                    tif.Save(ApiPfad & tifname & ".00" & intCount, ImageFormat.Bmp)
                 End If
 
                 Fs.Close()
